@@ -3,7 +3,7 @@ Module ModuleMain
     Public Sub Main()
 
         Dim cmds As String() = Environment.GetCommandLineArgs()
-        If cmds.Length > 1 Then
+        If cmds.Length > 3 Then
             ' The last three arguments are read as database file, report template and print mode,
             ' counted from the end.
             FirebirdFile = cmds(cmds.Length - 3)
@@ -28,7 +28,8 @@ Module ModuleMain
         Else
             MessageBox.Show("パラメータが必要です。" & vbCrLf & _
                             "第１：データベースファイル名" & vbCrLf & _
-                            "第２：帳票(xlsx)ファイル" _
+                            "第２：帳票(xlsx)ファイル" & vbCrLf & _
+                            "第３：印刷モード(1：新価格案内 2：利用者一覧)" _
                             )
             End
         End If
