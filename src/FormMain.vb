@@ -214,13 +214,13 @@ Public Class FormMain
         SQLPrint.AppendLine("  LEFT OUTER JOIN M_TANTOU ON R_KEIYAKU.TANTOU_CODE = M_TANTOU.TANTOU_CODE")
         SQLPrint.AppendLine("WHERE")
         ' Discards contracts whose history has no matching detail row. Only rows with END_DATE
-        ' exactly 99999999 and one of the three KeiyakuType values are kept. The readers' Select
+        ' exactly 99999999 and one of the three TKeiyakuKubun values are kept. The readers' Select
         ' Case relies on that same set.
         SQLPrint.AppendLine("  NOT R_KEIYAKU_MEISAI.KEIYAKU_MEISAI_ID IS NULL")
         SQLPrint.AppendLine("  AND R_KEIYAKU_HISTORY.END_DATE=99999999")
-        SQLPrint.AppendLine("  AND (R_KEIYAKU_HISTORY.KEIYAKU_TYPE=" & Int(KeiyakuType.Jokyo).ToString)
-        SQLPrint.AppendLine("    OR R_KEIYAKU_HISTORY.KEIYAKU_TYPE=" & Int(KeiyakuType.JokyoHenkou).ToString)
-        SQLPrint.AppendLine("    OR R_KEIYAKU_HISTORY.KEIYAKU_TYPE=" & Int(KeiyakuType.Tyusi).ToString)
+        SQLPrint.AppendLine("  AND (R_KEIYAKU_HISTORY.KEIYAKU_TYPE=" & Int(TKeiyakuKubun.kkKeiyaku).ToString)
+        SQLPrint.AppendLine("    OR R_KEIYAKU_HISTORY.KEIYAKU_TYPE=" & Int(TKeiyakuKubun.kkRestart).ToString)
+        SQLPrint.AppendLine("    OR R_KEIYAKU_HISTORY.KEIYAKU_TYPE=" & Int(TKeiyakuKubun.kkStop).ToString)
         SQLPrint.AppendLine("      )")
 
         ' The print loops start a new customer whenever RIYOUSYA_ID changes, so all rows of one
@@ -375,7 +375,7 @@ Public Class FormMain
                             XlsxReport1.Cell("**消費税", 0, iMeisaiRow).Value = sKazei
                             '備考
                             Dim sBikou As String = ""
-                            If CInt(dr("KEIYAKU_TYPE")) = Int(KeiyakuType.Tyusi) Then
+                            If CInt(dr("KEIYAKU_TYPE")) = Int(TKeiyakuKubun.kkStop) Then
                                 sBikou = "中止"
                             End If
                             XlsxReport1.Cell("**備考", 0, iMeisaiRow).Value = sBikou
@@ -607,15 +607,15 @@ Public Class FormMain
                     ' true after a customer's first row. This list sums RENTAL_PRICE, while the
                     ' notice totals SUBTOTAL_PRICE.
                     Select Case CInt(dr("KEIYAKU_TYPE"))
-                        Case Int(KeiyakuType.Jokyo)
+                        Case Int(TKeiyakuKubun.kkKeiyaku)
                             iGoukei += CInt(dr("RENTAL_PRICE"))
                             iCount += 1
                             MeisaiExist = True
-                        Case Int(KeiyakuType.JokyoHenkou)
+                        Case Int(TKeiyakuKubun.kkRestart)
                             iGoukei += CInt(dr("RENTAL_PRICE"))
                             iCount += 1
                             MeisaiExist = True
-                        Case Int(KeiyakuType.Tyusi)
+                        Case Int(TKeiyakuKubun.kkStop)
                             StopPrice += CInt(dr("RENTAL_PRICE"))
                             iCount += 1
                             MeisaiExist = True
@@ -624,13 +624,13 @@ Public Class FormMain
                     iDrRiyousyaID = CInt(dr("RIYOUSYA_ID"))
                 Else
                     Select Case CInt(dr("KEIYAKU_TYPE"))
-                        Case Int(KeiyakuType.Jokyo)
+                        Case Int(TKeiyakuKubun.kkKeiyaku)
                             iGoukei += CInt(dr("RENTAL_PRICE"))
                             iCount += 1
-                        Case Int(KeiyakuType.JokyoHenkou)
+                        Case Int(TKeiyakuKubun.kkRestart)
                             iGoukei += CInt(dr("RENTAL_PRICE"))
                             iCount += 1
-                        Case Int(KeiyakuType.Tyusi)
+                        Case Int(TKeiyakuKubun.kkStop)
                             StopPrice += CInt(dr("RENTAL_PRICE"))
                             iCount += 1
                     End Select
@@ -758,9 +758,9 @@ Public Class FormMain
         SQLIkouDenpyo.AppendLine("WHERE")
         SQLIkouDenpyo.AppendLine("  NOT R_KEIYAKU_MEISAI.KEIYAKU_MEISAI_ID IS NULL")
         SQLIkouDenpyo.AppendLine("  AND R_KEIYAKU_HISTORY.END_DATE=99999999")
-        SQLIkouDenpyo.AppendLine("  AND (R_KEIYAKU_HISTORY.KEIYAKU_TYPE=" & Int(KeiyakuType.Jokyo).ToString)
-        SQLIkouDenpyo.AppendLine("    OR R_KEIYAKU_HISTORY.KEIYAKU_TYPE=" & Int(KeiyakuType.JokyoHenkou).ToString)
-        SQLIkouDenpyo.AppendLine("    OR R_KEIYAKU_HISTORY.KEIYAKU_TYPE=" & Int(KeiyakuType.Tyusi).ToString)
+        SQLIkouDenpyo.AppendLine("  AND (R_KEIYAKU_HISTORY.KEIYAKU_TYPE=" & Int(TKeiyakuKubun.kkKeiyaku).ToString)
+        SQLIkouDenpyo.AppendLine("    OR R_KEIYAKU_HISTORY.KEIYAKU_TYPE=" & Int(TKeiyakuKubun.kkRestart).ToString)
+        SQLIkouDenpyo.AppendLine("    OR R_KEIYAKU_HISTORY.KEIYAKU_TYPE=" & Int(TKeiyakuKubun.kkStop).ToString)
         SQLIkouDenpyo.AppendLine("      )")
 
         SQLIkouDenpyo.AppendLine("ORDER BY")
