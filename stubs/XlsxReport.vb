@@ -112,29 +112,19 @@ Namespace AdvanceSoftware.VBReport7.Xlsx
             Me.target = target
         End Sub
 
+        ''' <summary>Text stays text (an item code such as "0001" too), numbers stay numbers.</summary>
         Public WriteOnly Property Value As Object
             Set(ByVal v As Object)
-                If TypeOf v Is String Then
-                    target.SetValue(CStr(v)).SetDataType(XLDataType.Text)
-                Else
-                    target.Value = v
-                End If
+                target.SetValue(v)
             End Set
         End Property
 
-        Public ReadOnly Property Attr As CellAttr
+        ''' <summary>The cell's attributes: here the cell itself, which holds its format.</summary>
+        Public ReadOnly Property Attr As CellControl
             Get
-                Return New CellAttr(target)
+                Return Me
             End Get
         End Property
-    End Class
-
-    Public Class CellAttr
-        Private ReadOnly target As IXLCell
-
-        Friend Sub New(ByVal target As IXLCell)
-            Me.target = target
-        End Sub
 
         Public WriteOnly Property Format As String
             Set(ByVal v As String)

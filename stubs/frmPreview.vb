@@ -14,6 +14,7 @@ Namespace PPLib
         Private ReadOnly btnSave As New Button With {.Text = "保存", .Dock = DockStyle.Top}
 
         Public Sub New()
+            ClientSize = New Drawing.Size(900, 600)
             ViewerControl1.Dock = DockStyle.Fill
             Controls.Add(ViewerControl1)
             Controls.Add(btnSave)
