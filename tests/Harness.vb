@@ -87,7 +87,7 @@ Friend Module Harness
     ''' <summary>
     ''' Sets the shared arguments as Sub Main does and runs FormMain. Returns the pages of the
     ''' preview that opens, which is then closed, or Nothing when none opens. With
-    ''' closeWhilePreparing the main window is closed as soon as it shows.
+    ''' closeWhilePreparing the main window is closed once it shows the customer in preparation.
     ''' </summary>
     Friend Function RunFormMain(ByVal database As String, ByVal mode As String, Optional ByVal closeWhilePreparing As Boolean = False) As List(Of PreviewPage)
         FirebirdFile = database
@@ -100,7 +100,7 @@ Friend Module Harness
                 Try
                     Dim main As New FormMain
                     Dim context As New ApplicationContext(main)
-                    Dim poll As New Windows.Forms.Timer With {.Interval = 50}
+                    Dim poll As New Windows.Forms.Timer With {.Interval = 10}
                     AddHandler poll.Tick,
                         Sub()
                             Dim preview As PPLib.frmPreview = Application.OpenForms.OfType(Of PPLib.frmPreview)().FirstOrDefault()
@@ -112,7 +112,7 @@ Friend Module Harness
                                 ' lost when that form closed before the loop began.
                                 context.MainForm = Nothing
                                 Application.ExitThread()
-                            ElseIf closeWhilePreparing AndAlso main.Visible Then
+                            ElseIf closeWhilePreparing AndAlso main.lblMessage.Text.Contains("番目") Then
                                 main.Close()
                             End If
                         End Sub

@@ -100,9 +100,11 @@ Public Class PrintJobTests
     Public Sub ClosingWhileTheNoticeIsPreparedOpensNoPreview()
         Using db As New TestDatabase
             Masters(db)
-            db.Customer(1, "山田", "太郎", "ヤマダ", "タロウ", 1, Nothing)
-            db.Contract(10, "191001001", 1)
-            db.Detail(10, 1, 1, 1, 1000, 1)
+            For id As Integer = 1 To 5
+                db.Customer(id, "客" & id.ToString, "様", "キャク" & id.ToString, "サマ", 1, Nothing)
+                db.Contract(id, "191001001", id)
+                db.Detail(id, id, 1, 1, 1000, 1)
+            Next
 
             Assert.Null(RunFormMain(db.File, "1", closeWhilePreparing:=True))
         End Using
