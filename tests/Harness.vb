@@ -22,12 +22,12 @@ Friend Class TestDatabase
         con.Open()
         Dim schema As String = Regex.Replace(IO.File.ReadAllText(Path.Combine(Harness.Dir, "schema.sql")), "/\*.*?\*/", "", RegexOptions.Singleline)
         For Each ddl As String In schema.Split(";"c).Where(Function(s) s.Trim() <> "")
-            Insert(ddl)
+            Execute(ddl)
         Next
     End Sub
 
     ''' <summary>Runs sql with values as the parameters @p0, @p1, ...</summary>
-    Friend Sub Insert(ByVal sql As String, ByVal ParamArray values As Object())
+    Friend Sub Execute(ByVal sql As String, ByVal ParamArray values As Object())
         Using cmd As FbCommand = con.CreateCommand()
             cmd.CommandText = sql
             For i As Integer = 0 To values.Length - 1
@@ -38,17 +38,17 @@ Friend Class TestDatabase
     End Sub
 
     Friend Sub Customer(ByVal id As Integer, ByVal sei As String, ByVal mei As String, ByVal kanaSei As String, ByVal kanaMei As String, ByVal sex As Integer, ByVal postNo As String)
-        Insert("INSERT INTO M_RIYOUSYA VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8)", id, sei, mei, kanaSei, kanaMei, sex, postNo, "住所1-" & id.ToString, "住所2-" & id.ToString)
+        Execute("INSERT INTO M_RIYOUSYA VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8)", id, sei, mei, kanaSei, kanaMei, sex, postNo, "住所1-" & id.ToString, "住所2-" & id.ToString)
     End Sub
 
     Friend Sub Contract(ByVal keiyakuId As Integer, ByVal code As String, ByVal riyousyaId As Integer)
-        Insert("INSERT INTO R_KEIYAKU (KEIYAKU_ID, KEIYAKU_CODE, RIYOUSYA_ID, TANTOU_CODE) VALUES (@p0, @p1, @p2, 'T1')", keiyakuId, code, riyousyaId)
+        Execute("INSERT INTO R_KEIYAKU (KEIYAKU_ID, KEIYAKU_CODE, RIYOUSYA_ID, TANTOU_CODE) VALUES (@p0, @p1, @p2, 'T1')", keiyakuId, code, riyousyaId)
     End Sub
 
     ''' <summary>A current detail row of the contract, item itemId, with its history of the given type.</summary>
     Friend Sub Detail(ByVal keiyakuId As Integer, ByVal meisaiId As Integer, ByVal itemId As Integer, ByVal zeiKubun As Integer, ByVal price As Integer, ByVal keiyakuType As Integer)
-        Insert("INSERT INTO R_KEIYAKU_MEISAI (KEIYAKU_ID, KEIYAKU_MEISAI_ID, ROW_NO, ITEM_ID, ZEI_KUBUN, RENTAL_PRICE, VOLUME, SUBTOTAL_PRICE) VALUES (@p0, @p1, @p1, @p2, @p3, @p4, 1, @p4)", keiyakuId, meisaiId, itemId, zeiKubun, price)
-        Insert("INSERT INTO R_KEIYAKU_HISTORY VALUES (@p0, @p1, 20191001, @p2, 99999999)", keiyakuId, meisaiId, keiyakuType)
+        Execute("INSERT INTO R_KEIYAKU_MEISAI (KEIYAKU_ID, KEIYAKU_MEISAI_ID, ROW_NO, ITEM_ID, ZEI_KUBUN, RENTAL_PRICE, VOLUME, SUBTOTAL_PRICE) VALUES (@p0, @p1, @p1, @p2, @p3, @p4, 1, @p4)", keiyakuId, meisaiId, itemId, zeiKubun, price)
+        Execute("INSERT INTO R_KEIYAKU_HISTORY VALUES (@p0, @p1, 20191001, @p2, 99999999)", keiyakuId, meisaiId, keiyakuType)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -4,10 +4,10 @@ Imports Xunit
 Public Class PrintJobTests
 
     Private Shared Sub Masters(ByVal db As TestDatabase)
-        db.Insert("INSERT INTO M_TANTOU VALUES ('T1', '鈴木')")
-        db.Insert("INSERT INTO M_MAKER VALUES (1, 'メーカーA')")
+        db.Execute("INSERT INTO M_TANTOU VALUES ('T1', '鈴木')")
+        db.Execute("INSERT INTO M_MAKER VALUES (1, 'メーカーA')")
         For i As Integer = 1 To 13
-            db.Insert("INSERT INTO M_ITEM VALUES (@p0, @p1, @p2, 1)", i, "I" & i.ToString("00"), "商品" & i.ToString)
+            db.Execute("INSERT INTO M_ITEM VALUES (@p0, @p1, @p2, 1)", i, "I" & i.ToString("00"), "商品" & i.ToString)
         Next
     End Sub
 
@@ -24,8 +24,8 @@ Public Class PrintJobTests
             For i As Integer = 1 To 13
                 db.Detail(10, i, i, (i Mod 3) + 1, 1000 * i + 5, If(i = 2, 3, If(i = 3, 4, 1)))
             Next
-            db.Insert("INSERT INTO R_KAIGO_HISTORY VALUES (1, 20190101, 90)")
-            db.Insert("INSERT INTO R_KAIGO_HISTORY VALUES (1, 20180101, 80)")
+            db.Execute("INSERT INTO R_KAIGO_HISTORY VALUES (1, 20190101, 90)")
+            db.Execute("INSERT INTO R_KAIGO_HISTORY VALUES (1, 20180101, 80)")
             db.Customer(2, "佐藤", "花子", "サトウ", "ハナコ", 2, Nothing)
             db.Contract(20, "180101001", 2)
             db.Detail(20, 21, 1, 1, 8000, 1)
@@ -57,8 +57,8 @@ Public Class PrintJobTests
                 db.Contract(id, "191001001", id)
                 db.Detail(id, id, 1, 1, 5000, 1)
             Next
-            db.Insert("INSERT INTO R_KAIGO_HISTORY VALUES (1, 20190101, 0)")
-            db.Insert("INSERT INTO R_KAIGO_HISTORY VALUES (2, 20190101, 100)")
+            db.Execute("INSERT INTO R_KAIGO_HISTORY VALUES (1, 20190101, 0)")
+            db.Execute("INSERT INTO R_KAIGO_HISTORY VALUES (2, 20190101, 100)")
 
             For Each page As PreviewPage In RunFormMain(db.File, "1")
                 Assert.Equal({"（　 ０ 割 ）", "（ ０ 円 ）"}, Texts(page, "B23", "B24"))
@@ -75,10 +75,10 @@ Public Class PrintJobTests
             db.Detail(10, 1, 1, 1, 1000, 1)
             db.Detail(10, 2, 2, 1, 2000, 4)
             db.Detail(10, 3, 3, 1, 500, 3)
-            db.Insert("INSERT INTO W_KEIYAKU VALUES (100, 1)")
+            db.Execute("INSERT INTO W_KEIYAKU VALUES (100, 1)")
             For Each w As Integer() In {({1, 7000, 1}), ({2, 3000, 4}), ({3, 1500, 3})}
-                db.Insert("INSERT INTO W_KEIYAKU_MEISAI VALUES (100, @p0, @p1)", w(0), w(1))
-                db.Insert("INSERT INTO W_KEIYAKU_HISTORY VALUES (100, @p0, @p1)", w(0), w(2))
+                db.Execute("INSERT INTO W_KEIYAKU_MEISAI VALUES (100, @p0, @p1)", w(0), w(1))
+                db.Execute("INSERT INTO W_KEIYAKU_HISTORY VALUES (100, @p0, @p1)", w(0), w(2))
             Next
             For id As Integer = 2 To 31
                 db.Customer(id, "利用者", id.ToString, "イ" & id.ToString("00"), "カナ", 2, Nothing)
