@@ -229,6 +229,7 @@ Public Class FormMain
         SQLPrint.AppendLine("ORDER BY")
         SQLPrint.AppendLine("  M_RIYOUSYA.KANA_SEI,")
         SQLPrint.AppendLine("  M_RIYOUSYA.KANA_MEI,")
+        SQLPrint.AppendLine("  R_KEIYAKU.RIYOUSYA_ID,")
         SQLPrint.AppendLine("  R_KEIYAKU.KEIYAKU_ID,")
         SQLPrint.AppendLine("  R_KEIYAKU_MEISAI.ROW_NO")
 
@@ -255,6 +256,12 @@ Public Class FormMain
 
         ' Lets the form paint its message before the long print loop blocks the UI thread.
         Application.DoEvents()
+
+        ' Load has shown the connection failure and created no command, so there is nothing to print.
+        If con.State <> ConnectionState.Open Then
+            Me.Close()
+            Exit Sub
+        End If
 
         If PrintMode = "1" Then
             SyouhizeiExcelPrint(0, 0)
@@ -766,6 +773,7 @@ Public Class FormMain
         SQLIkouDenpyo.AppendLine("ORDER BY")
         SQLIkouDenpyo.AppendLine("  M_RIYOUSYA.KANA_SEI,")
         SQLIkouDenpyo.AppendLine("  M_RIYOUSYA.KANA_MEI,")
+        SQLIkouDenpyo.AppendLine("  R_KEIYAKU.RIYOUSYA_ID,")
         SQLIkouDenpyo.AppendLine("  R_KEIYAKU.KEIYAKU_ID,")
         SQLIkouDenpyo.AppendLine("  R_KEIYAKU_MEISAI.ROW_NO")
     End Sub

@@ -29,12 +29,18 @@ Public Class PrintJobTests
             db.Customer(2, "佐藤", "花子", "サトウ", "ハナコ", 2, Nothing)
             db.Contract(20, "180101001", 2)
             db.Detail(20, 21, 1, 1, 8000, 1)
+            ' A customer with the same reading whose contract lies between customer 2's two contracts.
+            db.Customer(3, "佐藤", "華子", "サトウ", "ハナコ", 2, Nothing)
+            db.Contract(30, "180101001", 3)
+            db.Detail(30, 31, 3, 1, 500, 1)
+            db.Contract(40, "180101001", 2)
+            db.Detail(40, 41, 2, 1, 700, 1)
 
             Dim pages As List(Of PreviewPage) = RunFormMain(db.File, "1")
-            Assert.Equal({"佐藤 花子", "山田 太郎", "山田 太郎 (2)"}, pages.Select(Function(p) p.Name))
-            Assert.Equal({"サトウ ハナコ", "佐藤 花子", "", "住所1-2", "住所2-2", "（ －－－ ）", "（ －－－ ）"}, Texts(pages(0), "B3", "B4", "B5", "B6", "B7", "B23", "B24"))
+            Assert.Equal({"佐藤 花子", "佐藤 華子", "山田 太郎", "山田 太郎 (2)"}, pages.Select(Function(p) p.Name))
+            Assert.Equal({"サトウ ハナコ", "佐藤 花子", "", "住所1-2", "住所2-2", "I01", "I02", "（ －－－ ）", "（ －－－ ）"}, Texts(pages(0), "B3", "B4", "B5", "B6", "B7", "A10", "A11", "B23", "B24"))
 
-            Dim first As PreviewPage = pages(1)
+            Dim first As PreviewPage = pages(2)
             Assert.Equal("〒123-4567", first("B5"))
             Assert.Equal({"I01", "商品1", "メーカーA", "1", "1,005", "非課税", ""}, Texts(first, "A10", "B10", "C10", "D10", "E10", "F10", "G10"))
             Assert.Equal({"I02", "内税", "中止"}, Texts(first, "A11", "F11", "G11"))
@@ -44,7 +50,7 @@ Public Class PrintJobTests
             ' The continuation page repeats the header and takes the 13th item and the co-payment:
             ' 90 percent covered is 1割 of the items' total 91,065 less its ones digit.
             Assert.Equal({"ヤマダ タロウ", "山田 太郎", "〒123-4567", "I13", "", "（　 １ 割 ）", "（ 9,106 円 ）"},
-                         Texts(pages(2), "B3", "B4", "B5", "A10", "A11", "B23", "B24"))
+                         Texts(pages(3), "B3", "B4", "B5", "A10", "A11", "B23", "B24"))
         End Using
     End Sub
 

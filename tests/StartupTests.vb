@@ -28,8 +28,10 @@ Public Class StartupTests
     End Sub
 
     <Fact>
-    Public Sub UnreachableDatabaseShowsTheConnectionFailure()
-        Assert.Contains("データベースの接続に失敗しました。", StartupMessage(schema, template, "1").Item1)
+    Public Sub UnreachableDatabaseShowsTheConnectionFailureAndEnds()
+        Dim shown As Tuple(Of String, Integer) = StartupMessage(schema, template, "1")
+        Assert.Contains("データベースの接続に失敗しました。", shown.Item1)
+        Assert.Equal(0, shown.Item2)
     End Sub
 
 End Class
