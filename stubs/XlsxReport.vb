@@ -97,7 +97,7 @@ Namespace AdvanceSoftware.VBReport7.Xlsx
         ''' <summary>Clears the markers left unfilled and counts the page.</summary>
         Public Sub [End]()
             If sheet Is Nothing Then Exit Sub
-            For Each c As IXLCell In sheet.CellsUsed().ToList()
+            For Each c As IXLCell In owner.Markers.Values
                 If c.GetString().StartsWith("**") Then c.Clear(XLClearOptions.Contents)
             Next
             sheet = Nothing
