@@ -102,14 +102,12 @@ Public Class FormMain
     ''' </summary>
     Private Sub ConnectString()
 
-        Dim connstr As String
         Dim sqlConn As New StringBuilder
         sqlConn.Append("DataSource=localhost;")
         sqlConn.Append("Database=" & FirebirdFile & ";")
         sqlConn.Append("User=SYSDBA;")
         sqlConn.Append("Password=masterkey;")
         sqlConn.Append("Port=3050;")
-        connstr = sqlConn.ToString
         con = New FbConnection(sqlConn.ToString)
 
     End Sub
@@ -281,12 +279,10 @@ Public Class FormMain
 
         '表示する明細行の初期値
         Dim iMeisaiRow As Integer = 0
-        Dim iLimit As Integer
         Dim dr As FbDataReader
         Dim iDrRiyousyaID As Integer = -1
         Dim bNextLoop As Boolean = False
         Dim iYoshikiID As Integer
-        Dim iKekka As Integer
         Dim keiyakuSum As Integer
 
         Dim XlsxReport1 As New AdvanceSoftware.VBReport7.Xlsx.XlsxReport()
