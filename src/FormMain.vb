@@ -216,9 +216,9 @@ Public Class FormMain
         ' Case relies on that same set.
         SQLPrint.AppendLine("  NOT R_KEIYAKU_MEISAI.KEIYAKU_MEISAI_ID IS NULL")
         SQLPrint.AppendLine("  AND R_KEIYAKU_HISTORY.END_DATE=99999999")
-        SQLPrint.AppendLine("  AND (R_KEIYAKU_HISTORY.KEIYAKU_TYPE=" & Int(TKeiyakuKubun.kkKeiyaku).ToString)
-        SQLPrint.AppendLine("    OR R_KEIYAKU_HISTORY.KEIYAKU_TYPE=" & Int(TKeiyakuKubun.kkRestart).ToString)
-        SQLPrint.AppendLine("    OR R_KEIYAKU_HISTORY.KEIYAKU_TYPE=" & Int(TKeiyakuKubun.kkStop).ToString)
+        SQLPrint.AppendLine("  AND (R_KEIYAKU_HISTORY.KEIYAKU_TYPE=" & CInt(TKeiyakuKubun.kkKeiyaku).ToString)
+        SQLPrint.AppendLine("    OR R_KEIYAKU_HISTORY.KEIYAKU_TYPE=" & CInt(TKeiyakuKubun.kkRestart).ToString)
+        SQLPrint.AppendLine("    OR R_KEIYAKU_HISTORY.KEIYAKU_TYPE=" & CInt(TKeiyakuKubun.kkStop).ToString)
         SQLPrint.AppendLine("      )")
 
         ' The print loops start a new customer whenever RIYOUSYA_ID changes, so all rows of one
@@ -378,7 +378,7 @@ Public Class FormMain
                             XlsxReport1.Cell("**消費税", 0, iMeisaiRow).Value = sKazei
                             '備考
                             Dim sBikou As String = ""
-                            If CInt(dr("KEIYAKU_TYPE")) = Int(TKeiyakuKubun.kkStop) Then
+                            If CInt(dr("KEIYAKU_TYPE")) = TKeiyakuKubun.kkStop Then
                                 sBikou = "中止"
                             End If
                             XlsxReport1.Cell("**備考", 0, iMeisaiRow).Value = sBikou
@@ -610,15 +610,15 @@ Public Class FormMain
                     ' true after a customer's first row. This list sums RENTAL_PRICE, while the
                     ' notice totals SUBTOTAL_PRICE.
                     Select Case CInt(dr("KEIYAKU_TYPE"))
-                        Case Int(TKeiyakuKubun.kkKeiyaku)
+                        Case TKeiyakuKubun.kkKeiyaku
                             iGoukei += CInt(dr("RENTAL_PRICE"))
                             iCount += 1
                             MeisaiExist = True
-                        Case Int(TKeiyakuKubun.kkRestart)
+                        Case TKeiyakuKubun.kkRestart
                             iGoukei += CInt(dr("RENTAL_PRICE"))
                             iCount += 1
                             MeisaiExist = True
-                        Case Int(TKeiyakuKubun.kkStop)
+                        Case TKeiyakuKubun.kkStop
                             StopPrice += CInt(dr("RENTAL_PRICE"))
                             iCount += 1
                             MeisaiExist = True
@@ -627,13 +627,13 @@ Public Class FormMain
                     iDrRiyousyaID = CInt(dr("RIYOUSYA_ID"))
                 Else
                     Select Case CInt(dr("KEIYAKU_TYPE"))
-                        Case Int(TKeiyakuKubun.kkKeiyaku)
+                        Case TKeiyakuKubun.kkKeiyaku
                             iGoukei += CInt(dr("RENTAL_PRICE"))
                             iCount += 1
-                        Case Int(TKeiyakuKubun.kkRestart)
+                        Case TKeiyakuKubun.kkRestart
                             iGoukei += CInt(dr("RENTAL_PRICE"))
                             iCount += 1
-                        Case Int(TKeiyakuKubun.kkStop)
+                        Case TKeiyakuKubun.kkStop
                             StopPrice += CInt(dr("RENTAL_PRICE"))
                             iCount += 1
                     End Select
@@ -761,9 +761,9 @@ Public Class FormMain
         SQLIkouDenpyo.AppendLine("WHERE")
         SQLIkouDenpyo.AppendLine("  NOT R_KEIYAKU_MEISAI.KEIYAKU_MEISAI_ID IS NULL")
         SQLIkouDenpyo.AppendLine("  AND R_KEIYAKU_HISTORY.END_DATE=99999999")
-        SQLIkouDenpyo.AppendLine("  AND (R_KEIYAKU_HISTORY.KEIYAKU_TYPE=" & Int(TKeiyakuKubun.kkKeiyaku).ToString)
-        SQLIkouDenpyo.AppendLine("    OR R_KEIYAKU_HISTORY.KEIYAKU_TYPE=" & Int(TKeiyakuKubun.kkRestart).ToString)
-        SQLIkouDenpyo.AppendLine("    OR R_KEIYAKU_HISTORY.KEIYAKU_TYPE=" & Int(TKeiyakuKubun.kkStop).ToString)
+        SQLIkouDenpyo.AppendLine("  AND (R_KEIYAKU_HISTORY.KEIYAKU_TYPE=" & CInt(TKeiyakuKubun.kkKeiyaku).ToString)
+        SQLIkouDenpyo.AppendLine("    OR R_KEIYAKU_HISTORY.KEIYAKU_TYPE=" & CInt(TKeiyakuKubun.kkRestart).ToString)
+        SQLIkouDenpyo.AppendLine("    OR R_KEIYAKU_HISTORY.KEIYAKU_TYPE=" & CInt(TKeiyakuKubun.kkStop).ToString)
         SQLIkouDenpyo.AppendLine("      )")
 
         SQLIkouDenpyo.AppendLine("ORDER BY")
