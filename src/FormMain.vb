@@ -69,7 +69,7 @@ Public Class FormMain
             Try
                 cmdKaigo = con.CreateCommand()
                 cmdKaigo.CommandText = SQLKaigoHoken.ToString
-                ' The parameter is added once here. SetKaiogoFutan only changes its value for each
+                ' The parameter is added once here. SetKaigoFutan only changes its value for each
                 ' customer and reuses the command.
                 cmdKaigo.Parameters.Add("@RIYOUSYA_ID", FbDbType.Integer)
             Catch ex As Exception
@@ -361,7 +361,7 @@ Public Class FormMain
                             '月額金額
                             XlsxReport1.Cell("**月額金額", 0, iMeisaiRow).Attr.Format = "#,##0"
                             XlsxReport1.Cell("**月額金額", 0, iMeisaiRow).Value = CInt(dr("SUBTOTAL_PRICE"))
-                            ' keiyakuSum is the SUBTOTAL_PRICE total that SetKaiogoFutan uses to
+                            ' keiyakuSum is the SUBTOTAL_PRICE total that SetKaigoFutan uses to
                             ' compute the monthly co-payment.
                             keiyakuSum += CInt(dr("SUBTOTAL_PRICE"))
                             '消費税
@@ -406,13 +406,13 @@ Public Class FormMain
                             '次のレコードを読込成功しなかったとき
                             If dr.Read() = False Then
                                 '介護保険
-                                SetKaiogoFutan(cmdKaigo, XlsxReport1, iDrRiyousyaID, iYoshikiID, keiyakuSum)
+                                SetKaigoFutan(cmdKaigo, XlsxReport1, iDrRiyousyaID, iYoshikiID, keiyakuSum)
                                 bNextLoop = True
                                 Exit Do
                             End If
                         Else
                             '介護保険
-                            SetKaiogoFutan(cmdKaigo, XlsxReport1, iDrRiyousyaID, iYoshikiID, keiyakuSum)
+                            SetKaigoFutan(cmdKaigo, XlsxReport1, iDrRiyousyaID, iYoshikiID, keiyakuSum)
                             ' 次レコードループにGO!!
                             Exit Do
                         End If
@@ -477,7 +477,7 @@ Public Class FormMain
     ''' <param name="Ratio">負担割合</param>
     ''' <param name="SumRental">月額合計金額</param>
     ''' <remarks></remarks>
-    Private Sub SetKaiogoFutan(ByVal cmdKaigo As FbCommand, ByVal XlsxReport1 As AdvanceSoftware.VBReport7.Xlsx.XlsxReport, ByVal RiyousyaID As Integer, ByVal Ratio As Integer, ByVal SumRental As Integer)
+    Private Sub SetKaigoFutan(ByVal cmdKaigo As FbCommand, ByVal XlsxReport1 As AdvanceSoftware.VBReport7.Xlsx.XlsxReport, ByVal RiyousyaID As Integer, ByVal Ratio As Integer, ByVal SumRental As Integer)
 
         ' The Ratio argument is overwritten below by the newest PROVIDE_RATIO, or by -1 when the
         ' customer has no care-insurance row.
