@@ -31,10 +31,10 @@ Module ModuleShare
     ''' </summary>
     Public Function IsKeyNumeric(ByVal key As Char) As Boolean
         If (key < "0" Or key > "9") And _
-            Asc(key) <> &HD And _
-            Asc(key) <> &H9 And _
-            Asc(key) <> &H2E And _
-            Asc(key) <> &H8 Then
+            key <> ControlChars.Cr And _
+            key <> ControlChars.Tab And _
+            key <> "."c And _
+            key <> ControlChars.Back Then
             Return True
         Else
             Return False
